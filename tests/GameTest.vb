@@ -1,0 +1,27 @@
+Imports System.IO
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+' Plays the host's part before each test: the game's folder with its Scripts folder as the working
+' folder, no App.ini yet, and the game's stand-in back in its first state.
+Public MustInherit Class GameTest
+    Protected Shared ReadOnly GameFolder As String = Path.Combine(Path.GetTempPath(), "game-" & Process.GetCurrentProcess().Id)
+
+    Sub New()
+        Directory.CreateDirectory(Path.Combine(GameFolder, "Scripts"))
+        Directory.SetCurrentDirectory(GameFolder)
+        File.Delete(Path.Combine("Scripts", "App.ini"))
+        Native.Function.Reset()
+        World.Peds.Clear() : World.Vehicles.Clear() : World.Objects.Clear()
+        Game.Resolution = New Drawing.Size(1680, 1050)
+        Game.LocalPlayer = New Player
+        Game.CurrentCamera = New Camera
+        Game.KeysHeld.Clear()
+        Game.Mouse.MovementPixel = Drawing.Point.Empty
+    End Sub
+
+    ' The calls logged under a native's name.
+    Protected Function Calls(ByVal name As String) As List(Of Object())
+        Return Native.Function.Calls(name)
+    End Function
+End Class
