@@ -9,7 +9,8 @@ Namespace NAudio.Wave
     Public Class WaveOutEvent
         Public Shared Peak As Single
         Private provider As IWaveProvider
-        Private playing As Boolean
+        Private ReadOnly clock As New Diagnostics.Stopwatch
+        Private pulled As Long
         Private worker As Thread
 
         Public Sub Init(ByVal waveProvider As IWaveProvider)
@@ -17,32 +18,35 @@ Namespace NAudio.Wave
         End Sub
 
         Public Sub Play()
-            playing = True
-            If worker Is Nothing OrElse Not worker.IsAlive Then
-                worker = New Thread(AddressOf Pull) With {.IsBackground = True}
-                worker.Start()
-            End If
+            SyncLock clock
+                clock.Start()
+                If worker Is Nothing Then
+                    worker = New Thread(AddressOf Pull) With {.IsBackground = True}
+                    worker.Start()
+                End If
+            End SyncLock
         End Sub
 
         Public Sub Pause()
-            playing = False
+            clock.Stop()
         End Sub
 
         Public Sub [Stop]()
-            playing = False
+            clock.Stop()
         End Sub
 
+        ' Pulls what the clock says is due, until the clock stops or the provider ends.
         Private Sub Pull()
             Dim format As WaveFormat = provider.WaveFormat
-            Dim clock As Diagnostics.Stopwatch = Diagnostics.Stopwatch.StartNew()
-            Dim pulled As Long = 0
-            While playing
-                Dim due As Long = clock.ElapsedMilliseconds * format.AverageBytesPerSecond \ 1000
-                Dim count As Integer = CInt(Math.Min(due - pulled, format.AverageBytesPerSecond)) \ format.BlockAlign * format.BlockAlign
+            Do
+                SyncLock clock
+                    If Not clock.IsRunning Then worker = Nothing : Return
+                End SyncLock
+                Dim count As Integer = (CInt(clock.ElapsedMilliseconds * format.AverageBytesPerSecond \ 1000 - pulled) \ format.BlockAlign) * format.BlockAlign
                 If count > 0 Then
                     Dim buffer(count - 1) As Byte
                     Dim read As Integer = provider.Read(buffer, 0, count)
-                    If read = 0 Then playing = False
+                    If read = 0 Then clock.Stop()
                     pulled += count
                     If format.Encoding = WaveFormatEncoding.IeeeFloat Then
                         For i As Integer = 0 To read - 4 Step 4
@@ -51,7 +55,7 @@ Namespace NAudio.Wave
                     End If
                 End If
                 Thread.Sleep(5)
-            End While
+            Loop
         End Sub
     End Class
 
