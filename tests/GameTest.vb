@@ -24,4 +24,22 @@ Public MustInherit Class GameTest
     Protected Function Calls(ByVal name As String) As List(Of Object())
         Return Native.Function.Calls(name)
     End Function
+
+    ' Each logged call as its name and first argument, in order.
+    Protected Function Logged() As List(Of String)
+        Return Native.Function.Log.Select(Function(c) c.Name & If(c.Args.Length > 0, " " & Convert.ToString(c.Args(0)), "")).ToList()
+    End Function
+
+    ' What the code printed while running the action.
+    Protected Function Printed(ByVal action As Action) As String
+        Dim out As New StringWriter
+        Dim before As TextWriter = Console.Out
+        Console.SetOut(out)
+        Try
+            action()
+        Finally
+            Console.SetOut(before)
+        End Try
+        Return out.ToString()
+    End Function
 End Class
