@@ -79,19 +79,19 @@ Public Class SomeNativeCalls
         Dim [iS] As Short = s.IndexOf("x:")
         Dim iE As Short = s.IndexOf(" ", [iS] + 1)
         Dim returned As Vector3 = vDefault
-        If [iS] < iE Then
+        If [iS] > -1 AndAlso [iS] < iE AndAlso IsNumeric(s.Substring([iS] + 2, iE - [iS] - 1)) Then
             ' For "x:12 ", iS is 0 and iE is 4, so the substring is "12 ", which trims to "12".
             ' The text is converted to Single implicitly.
             returned.X = s.Substring([iS] + 2, iE - [iS] - 1).Trim
         End If
         [iS] = s.IndexOf("y:")
         iE = s.IndexOf(" ", [iS] + 1)
-        If [iS] < iE Then
+        If [iS] > -1 AndAlso [iS] < iE AndAlso IsNumeric(s.Substring([iS] + 2, iE - [iS] - 1)) Then
             returned.Y = s.Substring([iS] + 2, iE - [iS] - 1).Trim
         End If
         [iS] = s.IndexOf("z:")
         iE = s.IndexOf(" ", [iS] + 1)
-        If [iS] < iE Then
+        If [iS] > -1 AndAlso [iS] < iE AndAlso IsNumeric(s.Substring([iS] + 2, iE - [iS] - 1)) Then
             returned.Z = s.Substring([iS] + 2, iE - [iS] - 1).Trim
         End If
         Return returned

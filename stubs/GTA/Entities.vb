@@ -33,10 +33,11 @@ Namespace GTA
         End Sub
     End Class
 
+    ' An animation plays only once the game has loaded its set.
     Public Class PedAnimation
         Public ReadOnly Playing As New List(Of String)
         Public Sub Play(ByVal animSet As AnimationSet, ByVal animName As String, ByVal speed As Single, ByVal flags As AnimationFlags)
-            Playing.Add(animSet.Name & "/" & animName)
+            If Native.Function.Loaded.Contains("anims " & animSet.Name) Then Playing.Add(animSet.Name & "/" & animName)
         End Sub
         Public Function isPlaying(ByVal animSet As AnimationSet, ByVal animName As String) As Boolean
             Return Playing.Contains(animSet.Name & "/" & animName)
