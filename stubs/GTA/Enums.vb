@@ -1,5 +1,5 @@
-' Stand-in for the game's script API (namespace GTA): the enumerations the library names. Only the
-' members it uses are here, numbered in order.
+' Stand-in for the game's script API (namespace GTA): the enumerations the library names, with only
+' the members it uses, and the defaults a ped's type and a font's effect start from.
 
 Namespace GTA
 
@@ -39,9 +39,8 @@ Namespace GTA
         Border
     End Enum
 
-    ' Flags: the library's menu asks for 4, the right edge of the given rectangle.
+    ' The menu asks for 4: text against the right edge of the given rectangle.
     Public Enum TextAlignment
-        Left = 0
         Center = 1
         Right = 4
     End Enum

@@ -11,12 +11,11 @@ Namespace GTA.Native
         Public Args As Object()
     End Class
 
+    ' What a native writes back; a handler sets Value.
     Public Class Pointer
         Public Value As Object
-        Public ReadOnly Type As Type
 
         Public Sub New(ByVal t As Type)
-            Type = t
         End Sub
 
         Public Shared Narrowing Operator CType(ByVal p As Pointer) As Integer
