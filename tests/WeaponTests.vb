@@ -80,7 +80,7 @@ Public Class WeaponTests
         Assert.False(r.Rocket.HasCollided)
         Dim hit As New Vehicle With {.Position = New Vector3(0, 24, 0)}, weak As New Vehicle With {.Position = New Vector3(0, 11, 0), .Health = 100}
         car.Position = New Vector3(0, 22, 0) : car.Health = 100
-        Dim walker As New Ped With {.Position = New Vector3(0, 25, 0)}, seated As New Ped With {.Position = walker.Position, .CurrentVehicle = hit}, spared As New Ped
+        Dim walker As New Ped With {.Position = New Vector3(0, 25, 0)}, seated As New Ped With {.Position = walker.Position, .CurrentVehicle = hit}, spared As New Ped With {.Position = walker.Position}
         r.protectedPedsList.Add(spared)
         World.Vehicles.AddRange({hit, weak, car})
         World.Peds.AddRange({walker, seated, spared})
