@@ -20,9 +20,9 @@ Public MustInherit Class GameTest
         Game.Mouse.MovementPixel = Drawing.Point.Empty
     End Sub
 
-    ' The calls logged under a native's name.
+    ' The calls logged under a native's name, whatever its case.
     Protected Function Calls(ByVal name As String) As List(Of Object())
-        Return Native.Function.Calls(name)
+        Return Native.Function.Log.FindAll(Function(c) String.Equals(c.Name, name, StringComparison.OrdinalIgnoreCase)).ConvertAll(Function(c) c.Args)
     End Function
 
     ' Each logged call as its name and first argument, in order.

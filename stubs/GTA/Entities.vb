@@ -150,10 +150,13 @@ Namespace GTA
 
         ' The peds within the radius, nearest first.
         Public Shared Function GetPeds(ByVal position As Vector3, ByVal radius As Single) As Ped()
-            Return Peds.Where(Function(p) p.Position.DistanceTo(position) <= radius).OrderBy(Function(p) p.Position.DistanceTo(position)).ToArray()
+            Return Nearest(Peds, position, radius)
         End Function
         Public Shared Function GetVehicles(ByVal position As Vector3, ByVal radius As Single) As Vehicle()
-            Return Vehicles.Where(Function(v) v.Position.DistanceTo(position) <= radius).OrderBy(Function(v) v.Position.DistanceTo(position)).ToArray()
+            Return Nearest(Vehicles, position, radius)
+        End Function
+        Private Shared Function Nearest(Of T As Entity)(ByVal entities As List(Of T), ByVal position As Vector3, ByVal radius As Single) As T()
+            Return entities.Where(Function(e) e.Position.DistanceTo(position) <= radius).OrderBy(Function(e) e.Position.DistanceTo(position)).ToArray()
         End Function
 
         Public Shared Sub AddExplosion(ByVal position As Vector3, ByVal type As ExplosionType, ByVal power As Single, ByVal playSound As Boolean, ByVal noVisual As Boolean, ByVal cameraShake As Single)

@@ -90,11 +90,6 @@ Namespace GTA.Native
             Return CTypeDynamic(Of T)(result)
         End Function
 
-        ' The calls logged under a native's name, whatever its case.
-        Public Shared Function Calls(ByVal name As String) As List(Of Object())
-            Return Log.FindAll(Function(c) String.Equals(c.Name, name, StringComparison.OrdinalIgnoreCase)).ConvertAll(Function(c) c.Args)
-        End Function
-
         Private Shared Function Answer(ByVal name As String, ByVal args As Object()) As Object
             SyncLock Log
                 Log.Add(New NativeCall With {.Name = name, .Args = args})
