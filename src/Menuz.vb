@@ -214,6 +214,7 @@ Public Class Menuz
             ' With no name the selected item is removed.
             items.RemoveAt(index)
         End If
+        If index > items.Count - 1 Then index = items.Count - 1
 
     End Sub
 

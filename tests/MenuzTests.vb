@@ -84,6 +84,9 @@ Public Class MenuzTests
         menu.remove("b")
         menu.remove()
         Assert.Equal({"a", "c"}, menu.items.Select(Function(i) i.name).ToArray())
+        Assert.Equal("c", menu.actualItem().name)
+        menu.Show()
+        Assert.Contains(Frame(menu), Function(d) d.Text = "Cc1")
     End Sub
 
     <Fact>
