@@ -191,8 +191,9 @@ static long wav_length(const char *file)
 static long position(struct device *d)
 {
     if (d->playing) {
-        d->position += (long)(now_ms() - d->started);
-        d->started = now_ms();
+        long added = (long)(now_ms() - d->started);
+        d->position += added;
+        d->started += added;
         if (d->position >= d->length) d->position = d->length, d->playing = 0;
     }
     return d->position;
