@@ -6,21 +6,16 @@ Imports System.Drawing
 Namespace GTA
 
     Public Class Font
-        Public ReadOnly Size As Single
+        Public ReadOnly Height As Single
         Public ReadOnly Scaling As FontScaling
         Public Effect As FontEffect = FontEffect.None
         Public EffectColor As Color
         Public EffectSize As Single
 
         Public Sub New(ByVal size As Single, ByVal scaling As FontScaling)
-            Me.Size = size
+            Height = size
             Me.Scaling = scaling
         End Sub
-        Public ReadOnly Property Height As Single
-            Get
-                Return Size
-            End Get
-        End Property
     End Class
 
     Public Class Texture
