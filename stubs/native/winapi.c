@@ -110,7 +110,7 @@ int WritePrivateProfileString(const char *section, const char *key, const char *
     *t = 0;
     while (*p) {
         const char *end = strchr(p, '\n');
-        int is_section;
+        int is_section, replaced = 0;
         char *k, *v, *line;
         if (!end) end = p + strlen(p);
         line = line_copy(p, end, &is_section);
@@ -119,16 +119,15 @@ int WritePrivateProfileString(const char *section, const char *key, const char *
             in_section = strcasecmp(line, section) == 0;
         } else if (in_section && !done && key_value(line, &k, &v) && strcasecmp(k, key) == 0) {
             t += sprintf(t, "%s=%s\n", key, value);
-            done = 1;
-            free(line);
-            p = *end ? end + 1 : end;
-            continue;
+            done = replaced = 1;
         }
         free(line);
-        memcpy(t, p, end - p);
-        t += end - p;
-        *t++ = '\n';
-        *t = 0;
+        if (!replaced) {
+            memcpy(t, p, end - p);
+            t += end - p;
+            *t++ = '\n';
+            *t = 0;
+        }
         p = *end ? end + 1 : end;
     }
     if (!done && !in_section) t += sprintf(t, "[%s]\n", section);
