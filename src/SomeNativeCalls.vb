@@ -1453,7 +1453,7 @@ explote:
                 If bCenter Then
                     drawTextWithEffect.drawCentered(e.Graphics, sMsg, YPos)
                 Else
-                    drawTextWithEffect.draw(e.Graphics, sMsg, x * height_Coef, YPos)
+                    drawTextWithEffect.draw(e.Graphics, sMsg, x, YPos)
                 End If
             End If
         End Sub
@@ -1479,7 +1479,7 @@ explote:
         Public Sub draw(ByVal g As GTA.Graphics, ByVal text As String, ByVal x As Double, ByVal y As Double)
             ' 840 and 1680 are the centre and full width of the reference layout, giving a
             ' background bar across the screen.
-            g.DrawRectangle(840 * height_Coef, (y + 11) * height_Coef, 1680 * width_Coef, 29 * height_Coef, backGroundColor)
+            g.DrawRectangle(840 * width_Coef, (y + 11) * height_Coef, 1680 * width_Coef, 29 * height_Coef, backGroundColor)
             font.Effect = FontEffect.Shadow
             font.EffectColor = textShadowColor
             g.DrawText(text, x * width_Coef, y * height_Coef, textColor, font)

@@ -133,6 +133,11 @@ Public Class WeaponTests
         Dim msg As New SomeNativeCalls.TDisplayMsg With {.bCenter = False}
         msg.Display("Hello")
         Assert.Equal(815, MessageFrame(msg).Single(Function(d) d.Kind = "Text").X)
+        ' At another resolution x is scaled once, by the width coefficient.
+        Game.Resolution = New Drawing.Size(1920, 1080)
+        helpers = New SomeNativeCalls()
+        msg.Display("Hello")
+        Assert.Equal(815 * 1920 / 1680, MessageFrame(msg).Single(Function(d) d.Kind = "Text").X, 3)
         msg.Display("   ")
         Assert.Empty(MessageFrame(msg))
     End Sub
