@@ -47,7 +47,7 @@ Public Class Menuz
     Private Shared textureHeight As Short = 200
     Public fakeMousePos As GTA.Vector3
     Public mouseEnabled As Boolean = False
-    Private shoudlRestorePhoneScripts As Boolean = False
+    Private shouldRestorePhoneScripts As Boolean = False
     Public Shared bInitMouse As Boolean = False
     Public bMenuON As Boolean = False
     Public index As Int16 = 0
@@ -132,15 +132,15 @@ Public Class Menuz
         If bResetIndexOnShow Then index = 0
         ' Hide restarts the phone scripts only when this flag is set, so they are restarted once
         ' per Show.
-        shoudlRestorePhoneScripts = True
+        shouldRestorePhoneScripts = True
     End Sub
     Sub Hide()
         bMenuON = False
         Try
-            If shoudlRestorePhoneScripts Then
+            If shouldRestorePhoneScripts Then
                 ' Cleared before the restart so a second Hide does nothing; any failure during the
                 ' restart is swallowed.
-                shoudlRestorePhoneScripts = False
+                shouldRestorePhoneScripts = False
 
                 Native.Function.Call("REQUEST_SCRIPT", "SPcellphoneMain")
                 Native.Function.Call("REQUEST_SCRIPT", "SPcellphone")
@@ -281,8 +281,7 @@ Public Class Menuz
 
             Dim menuItemLine As Int16
             Dim itemAux As TMenuItem
-            Dim descriptive As String
-            Dim nColS As Int16
+            Dim separatorY As Int16
             Dim desc As String
 
             drawTextAuxEffect(e, menuTitle, "", 20, lineHeight, False, fontAux)
@@ -336,7 +335,7 @@ Public Class Menuz
                         ' After the row loop menuItemLine still holds the last row's y, so the
                         ' separator sits below the whole list, e.g. three rows with defaults: last
                         ' row 115, separator at 115 + 25 + 2 = 142.
-                        nColS = menuItemLine + lineHeight + 2
+                        separatorY = menuItemLine + lineHeight + 2
 
                         menuItemLine += 5
                         For Each desc In items.Item(index).description_full
@@ -346,7 +345,7 @@ Public Class Menuz
                             menuItemLine += 20
                         Next
 
-                        e.DrawRectangle(CSng(168 * width_Coef), CSng(nColS * height_Coef), CSng(backGroundWidth * width_Coef), CSng(2), textSelBackColor)
+                        e.DrawRectangle(168 * width_Coef, separatorY * height_Coef, backGroundWidth * width_Coef, 2, textSelBackColor)
                     End If
 
                 End If
@@ -390,13 +389,13 @@ Public Class Menuz
             If bSelected Then
                 ' The background box begins 148 units right of the text and 0.4 font heights below
                 ' y; YOffset is added after scaling, so it is in screen pixels.
-                e.DrawRectangle((CSng(((x) + 148) * width_Coef)), (((y) + (pFont.Height * 0.4)) * height_Coef), CSng(backGroundWidth * width_Coef), CSng((pFont.Height) + (7 * height_Coef)), textSelBackColor)
+                e.DrawRectangle(((x + 148) * width_Coef), (((y) + (pFont.Height * 0.4)) * height_Coef), backGroundWidth * width_Coef, (pFont.Height) + (7 * height_Coef), textSelBackColor)
                 e.DrawText(text, (x * width_Coef), (((y)) * height_Coef) + YOffset, textSelColor, pFont)
                 If textAdd2 <> "" Then e.DrawText(textAdd2, New RectangleF(x * width_Coef, ((y) * height_Coef) + YOffset, textAddWidth, lineHeight), descrAdd2Aligment, textSelColor, pFont)
             Else
 
 
-                e.DrawRectangle(((x + 148) * width_Coef), (((y) + (pFont.Height * 0.4)) * height_Coef), CSng(backGroundWidth * width_Coef), CSng((pFont.Height) + (7 * height_Coef)), textBackColor)
+                e.DrawRectangle(((x + 148) * width_Coef), (((y) + (pFont.Height * 0.4)) * height_Coef), backGroundWidth * width_Coef, (pFont.Height) + (7 * height_Coef), textBackColor)
                 e.DrawText(text, (x * width_Coef), (((y)) * height_Coef) + YOffset, textColor, pFont)
 
                 If textAdd2 <> "" Then e.DrawText(textAdd2, New RectangleF(x * width_Coef, ((y) * height_Coef) + YOffset, textAddWidth, lineHeight), descrAdd2Aligment, textColor, pFont)
@@ -404,7 +403,7 @@ Public Class Menuz
 
         Else
 
-            e.DrawRectangle(((x + 148) * width_Coef), (((y) + (pFont.Height * 0.4)) * height_Coef), CSng(backGroundWidth * width_Coef), CSng((pFont.Height) + (7 * height_Coef)), textBackColor)
+            e.DrawRectangle(((x + 148) * width_Coef), (((y) + (pFont.Height * 0.4)) * height_Coef), backGroundWidth * width_Coef, (pFont.Height) + (7 * height_Coef), textBackColor)
             ' The shadow copy must be drawn before the main text so the main text stays on top; it
             ' is offset 2 units right and down.
             If Not bUseBorderInsteadOfShadow Then e.DrawText(text, ((x + 2) * width_Coef), ((y + 2) * height_Coef) + YOffset, textShadowColor, pFont)
@@ -426,55 +425,55 @@ Public Class Menuz
             If text.Length > 0 Then text = text.Substring(0, text.Length - 1)
         Else
 
-            Dim desc As String = key.ToString.ToLower
-            If key = Keys.OemPeriod OrElse key = Keys.Decimal OrElse key = Keys.Oemtilde Then desc = "."
+            Dim keyText As String = key.ToString.ToLower
+            If key = Keys.OemPeriod OrElse key = Keys.Decimal OrElse key = Keys.Oemtilde Then keyText = "."
             If key = Keys.ShiftKey OrElse key = Keys.RShiftKey OrElse key = Keys.LShiftKey OrElse key = Keys.ControlKey OrElse key = Keys.RControlKey OrElse key = Keys.LControlKey Then
-                desc = ""
-            ElseIf desc = "space" Then
-                desc = " "
-            ElseIf desc = "oemminus" OrElse desc = "subtract" Then
-                desc = "-"
-            ElseIf desc = "oemplus" Then
-                desc = "+"
-            ElseIf desc.Length = 2 AndAlso desc.Substring(0, 1) = "d" Then
-                desc = desc.Substring(1, 1)
-            ElseIf desc.Length = 7 AndAlso desc.Substring(0, 6) = "numpad" Then
-                desc = desc.Substring(6, 1)
-            ElseIf desc = "up" OrElse desc = "down" OrElse desc = "left" OrElse desc = "right" Then
-                desc = ""
+                keyText = ""
+            ElseIf keyText = "space" Then
+                keyText = " "
+            ElseIf keyText = "oemminus" OrElse keyText = "subtract" Then
+                keyText = "-"
+            ElseIf keyText = "oemplus" Then
+                keyText = "+"
+            ElseIf keyText.Length = 2 AndAlso keyText.Substring(0, 1) = "d" Then
+                keyText = keyText.Substring(1, 1)
+            ElseIf keyText.Length = 7 AndAlso keyText.Substring(0, 6) = "numpad" Then
+                keyText = keyText.Substring(6, 1)
+            ElseIf keyText = "up" OrElse keyText = "down" OrElse keyText = "left" OrElse keyText = "right" Then
+                keyText = ""
             End If
 
-            If desc <> "" Then
+            If keyText <> "" Then
 
                 ' With Shift, digits map to symbols and letters go to upper case; digits without a
                 ' mapped symbol stay as they are.
                 If Game.isKeyPressed(Keys.ShiftKey) Then
-                    If desc = "-" Then
-                        desc = "_"
+                    If keyText = "-" Then
+                        keyText = "_"
                     ElseIf key = Keys.D1 Then
-                        desc = "!"
+                        keyText = "!"
                     ElseIf key = Keys.D2 Then
-                        desc = "@"
+                        keyText = "@"
                     ElseIf key = Keys.D3 Then
-                        desc = "#"
+                        keyText = "#"
                     ElseIf key = Keys.D4 Then
-                        desc = "$"
+                        keyText = "$"
                     ElseIf key = Keys.D5 Then
-                        desc = "%"
+                        keyText = "%"
                     ElseIf key = Keys.D7 Then
-                        desc = "&"
+                        keyText = "&"
                     ElseIf key = Keys.D8 Then
-                        desc = "*"
+                        keyText = "*"
                     ElseIf key = Keys.D9 Then
-                        desc = "("
+                        keyText = "("
                     ElseIf key = Keys.D0 Then
-                        desc = ")"
+                        keyText = ")"
                     Else
-                        desc = desc.ToUpper
+                        keyText = keyText.ToUpper
                     End If
                 End If
 
-                text &= desc
+                text &= keyText
 
             End If
 
