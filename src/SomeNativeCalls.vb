@@ -134,7 +134,7 @@ Public Class SomeNativeCalls
         If radarPosition = Vector3.Zero Then
             Dim p_x As New GTA.Native.Pointer(GetType(Single)), p_y As New GTA.Native.Pointer(GetType(Single)), p_w As New GTA.Native.Pointer(GetType(Single)), p_h As New GTA.Native.Pointer(GetType(Single)), p_id As New GTA.Native.Pointer(GetType(Integer))
             Native.Function.Call("GET_RADAR_VIEWPORT_ID", p_id)
-            Dim idS As String = (p_id.Value.ToString)
+            Dim idS As String = p_id.Value.ToString
             Native.Function.Call("GET_VIEWPORT_POS_AND_SIZE", CInt(Short.Parse(idS)), p_x, p_y, p_w, p_h)
             Dim x As Single = Single.Parse(p_x.Value.ToString), y As Single = Single.Parse(p_y.Value.ToString), w As Single = Single.Parse(p_w.Value.ToString), h As Single = Single.Parse(p_h.Value.ToString)
             ' The viewport values are fractions of the screen. A left edge of 0.02 with width 0.16
@@ -442,20 +442,20 @@ Public Class SomeNativeCalls
         Native.Function.Call("SET_CHAR_COLLISION", ped, bCollision)
     End Sub
     ' Draws a target compass around a Ped or a Vehicle.
-    Private targetObejctAux As [Object] = Nothing
+    Private targetObjectAux As [Object] = Nothing
     ''' <summary>
     ''' The first call creates the dart object. A later call freezes it, hides it and turns off its
     ''' collision. drawTargetHUD only calls this while the object is missing.
     ''' </summary>
     Public Function createObjects() As Boolean
-        If targetObejctAux Is Nothing Then
-            targetObejctAux = World.CreateObject("cj_dart_1", Vector3.Zero.Around(25))
+        If targetObjectAux Is Nothing Then
+            targetObjectAux = World.CreateObject("cj_dart_1", Vector3.Zero.Around(25))
         Else
-            targetObejctAux.FreezePosition = True
-            targetObejctAux.Visible = False
-            targetObejctAux.Collision = False
+            targetObjectAux.FreezePosition = True
+            targetObjectAux.Visible = False
+            targetObjectAux.Collision = False
         End If
-        Return targetObejctAux IsNot Nothing
+        Return targetObjectAux IsNot Nothing
     End Function
     Private targetHUDRotation As Double = 0
     ''' <summary>
@@ -464,12 +464,12 @@ Public Class SomeNativeCalls
     ''' </summary>
     Public Sub drawTargetHUD(ByVal pTarget As Ped, ByVal vTarget As Vehicle, ByVal red As Short, ByVal green As Short, ByVal blue As Short)
         Try
-            If targetObejctAux IsNot Nothing Then
+            If targetObjectAux IsNot Nothing Then
                 Dim coefScale As Double = 1
 
                 Dim newRot As Vector3 = Game.CurrentCamera.Rotation
                 newRot.Y = targetHUDRotation
-                targetObejctAux.Rotation = newRot
+                targetObjectAux.Rotation = newRot
                 ' The rotation advances 10 degrees per call and wraps past 360, so one full turn
                 ' takes 36 calls.
                 targetHUDRotation += 10
@@ -488,7 +488,7 @@ Public Class SomeNativeCalls
                     scaleY = 0.25
                     ' The dart's position minus its offset position is a rotated offset vector,
                     ' moved onto the target. This makes the four markers circle the target.
-                    offPosAux = posToUse + targetObejctAux.Position - targetObejctAux.GetOffsetPosition(Vector3.RelativeRight * scaleX)
+                    offPosAux = posToUse + targetObjectAux.Position - targetObjectAux.GetOffsetPosition(Vector3.RelativeRight * scaleX)
                 ElseIf vTarget IsNot Nothing Then
                     ' Vehicles spread the markers twice as far and also get a marker at their
                     ' centre.
@@ -498,20 +498,20 @@ Public Class SomeNativeCalls
                     posToUse = vTarget.Position()
                     scaleX = 1
                     scaleY = 1
-                    offPosAux = posToUse + targetObejctAux.Position - targetObejctAux.GetOffsetPosition(Vector3.RelativeRight * scaleX * coefScale)
+                    offPosAux = posToUse + targetObjectAux.Position - targetObjectAux.GetOffsetPosition(Vector3.RelativeRight * scaleX * coefScale)
                     Native.Function.Call("draw_corona", posToUse.X, posToUse.Y, posToUse.Z, cDistance * 100 * 0.8, 0, 0, red, green, blue)
                     Native.Function.Call("DRAW_CHECKPOINT", posToUse.X, posToUse.Y, posToUse.Z, cDistance * 0.8, red, green, blue)
                 Else : Return
                 End If
                 Native.Function.Call("draw_corona", offPosAux.X, offPosAux.Y, offPosAux.Z, cDistance * 100, 0, 0, red, green, blue)
                 Native.Function.Call("DRAW_CHECKPOINT", offPosAux.X, offPosAux.Y, offPosAux.Z, cDistance, red, green, blue)
-                offPosAux = posToUse + targetObejctAux.Position - targetObejctAux.GetOffsetPosition(Vector3.RelativeLeft * scaleX * coefScale)
+                offPosAux = posToUse + targetObjectAux.Position - targetObjectAux.GetOffsetPosition(Vector3.RelativeLeft * scaleX * coefScale)
                 Native.Function.Call("draw_corona", offPosAux.X, offPosAux.Y, offPosAux.Z, cDistance * 100, 0, 0, red, green, blue)
                 Native.Function.Call("DRAW_CHECKPOINT", offPosAux.X, offPosAux.Y, offPosAux.Z, cDistance, red, green, blue)
-                offPosAux = posToUse + targetObejctAux.Position - targetObejctAux.GetOffsetPosition(Vector3.RelativeBottom * scaleY * coefScale)
+                offPosAux = posToUse + targetObjectAux.Position - targetObjectAux.GetOffsetPosition(Vector3.RelativeBottom * scaleY * coefScale)
                 Native.Function.Call("draw_corona", offPosAux.X, offPosAux.Y, offPosAux.Z, cDistance * 100, 0, 0, red, green, blue)
                 Native.Function.Call("DRAW_CHECKPOINT", offPosAux.X, offPosAux.Y, offPosAux.Z, cDistance, red, green, blue)
-                offPosAux = posToUse + targetObejctAux.Position - targetObejctAux.GetOffsetPosition(Vector3.RelativeTop * scaleY * coefScale)
+                offPosAux = posToUse + targetObjectAux.Position - targetObjectAux.GetOffsetPosition(Vector3.RelativeTop * scaleY * coefScale)
                 Native.Function.Call("draw_corona", offPosAux.X, offPosAux.Y, offPosAux.Z, cDistance * 100, 0, 0, red, green, blue)
                 Native.Function.Call("DRAW_CHECKPOINT", offPosAux.X, offPosAux.Y, offPosAux.Z, cDistance, red, green, blue)
             Else
@@ -537,14 +537,13 @@ Public Class SomeNativeCalls
 
             Dim sx As Pointer = New Pointer(GetType(Single))
             Dim sy As Pointer = New Pointer(GetType(Single))
-            Dim pos As Vector3 = posOn3D
-            Dim ViewProt_ID As GTA.Native.Pointer = New GTA.Native.Pointer(GetType(Integer))
+            Dim viewportIDPointer As GTA.Native.Pointer = New GTA.Native.Pointer(GetType(Integer))
 
             ' Get the game viewport ID:
-            Native.Function.Call("GET_GAME_VIEWPORT_ID", ViewProt_ID)
-            viewportID = CType(ViewProt_ID, Integer)
+            Native.Function.Call("GET_GAME_VIEWPORT_ID", viewportIDPointer)
+            viewportID = CType(viewportIDPointer, Integer)
 
-            Native.Function.Call("GET_VIEWPORT_POSITION_OF_COORD", pos.X, pos.Y, pos.Z, viewportID, sx, sy)
+            Native.Function.Call("GET_VIEWPORT_POSITION_OF_COORD", posOn3D.X, posOn3D.Y, posOn3D.Z, viewportID, sx, sy)
 
             Return New Vector2(CType(sx, Single), CType(sy, Single))
 
@@ -767,8 +766,8 @@ Public Class SomeNativeCalls
             ' Without a stored password, a time-based numeric default is written to the settings
             ' file on first use. Later calls and Decrypt read that same stored value. Deleting or
             ' changing it makes earlier output undecryptable.
-            enPasW = mainSettings.settingsGetString("enPasW", "general", CStr(CStr(Now.Month) & CStr(Now.Year) & CStr(Now.Day) & CStr(Now.Hour) & CStr(Now.Minute) & CStr(Now.Millisecond)) * 2)
-            enSalW = mainSettings.settingsGetString("enSalW", "general", CStr(CStr(Now.Day) & CStr(Now.Month) & CStr(Now.Hour) & CStr(Now.Year) & CStr(Now.Minute) & CStr(Now.Millisecond)) * 3)
+            enPasW = mainSettings.settingsGetString("enPasW", "general", (CStr(Now.Month) & CStr(Now.Year) & CStr(Now.Day) & CStr(Now.Hour) & CStr(Now.Minute) & CStr(Now.Millisecond)) * 2)
+            enSalW = mainSettings.settingsGetString("enSalW", "general", (CStr(Now.Day) & CStr(Now.Month) & CStr(Now.Hour) & CStr(Now.Year) & CStr(Now.Minute) & CStr(Now.Millisecond)) * 3)
         End If
         Try
             ' Every value from here down must match Decrypt exactly: hash, iteration count, IV,
@@ -835,8 +834,8 @@ Public Class SomeNativeCalls
     ' Decrypts a string using a password and a salt:
     Public Function Decrypt(ByVal cipherText As String) As String
         If enPasW = "" Then
-            enPasW = mainSettings.settingsGetString("enPasW", "general", CStr(CStr(Now.Month) & CStr(Now.Year) & CStr(Now.Day) & CStr(Now.Hour) & CStr(Now.Minute) & CStr(Now.Millisecond)) * 2)
-            enSalW = mainSettings.settingsGetString("enSalW", "general", CStr(CStr(Now.Day) & CStr(Now.Month) & CStr(Now.Hour) & CStr(Now.Year) & CStr(Now.Minute) & CStr(Now.Millisecond)) * 3)
+            enPasW = mainSettings.settingsGetString("enPasW", "general", (CStr(Now.Month) & CStr(Now.Year) & CStr(Now.Day) & CStr(Now.Hour) & CStr(Now.Minute) & CStr(Now.Millisecond)) * 2)
+            enSalW = mainSettings.settingsGetString("enSalW", "general", (CStr(Now.Day) & CStr(Now.Month) & CStr(Now.Hour) & CStr(Now.Year) & CStr(Now.Minute) & CStr(Now.Millisecond)) * 3)
         End If
         Try
             Dim hashAlgorithm As String = "SHA1"
@@ -921,8 +920,7 @@ Public Class SomeNativeCalls
                 ' Rate limiting applies only when timeWaitShootAgain is above zero. A refused shot
                 ' returns False.
                 If timeWaitShootAgain > 0 Then
-                    Dim auxNow As Date = Now
-                    If auxNow.Subtract(timeWait).TotalMilliseconds < timeWaitShootAgain Then
+                    If Now.Subtract(timeWait).TotalMilliseconds < timeWaitShootAgain Then
                         Return False
                     End If
                     timeWait = Now
@@ -939,12 +937,11 @@ Public Class SomeNativeCalls
                     posMuz = obj.GetOffsetPosition(bulletsFXOffset)
                 Else : Return False
                 End If
-                Dim vReal As Vector3 = targetPos
                 Dim shootDI As Vector3 = Vector3.Normalize(targetPos - posShoot)
                 Dim prov As Vector3 = posShoot + shootDI * range
                 ' recoilAmount scatters the aim point randomly around the target before the
                 ' direction is taken. The bullet always ends range metres from the muzzle.
-                shootDI = Vector3.Normalize(vReal.Around(recoilAmount) - posShoot)
+                shootDI = Vector3.Normalize(targetPos.Around(recoilAmount) - posShoot)
                 Dim rotShoot As Vector3 = Helper.DirectionToRotation(shootDI, 0)
                 prov = posShoot + shootDI * range
                 If traceFXName <> "" Then
@@ -996,9 +993,9 @@ Public Class SomeNativeCalls
 
                 ' A missing or unreadable volume is reset to 1.5 in the file.
                 If mainSettings.ReadINI("NAudioVolume", "general", "") = "" Then mainSettings.WriteINI("NAudioVolume", "general", "1.5")
-                Dim nAudioVolum As Double = 1.5
-                If Double.TryParse(mainSettings.ReadINI("NAudioVolume", "general", "1.5"), nAudioVolum) = False Then
-                    nAudioVolum = 1.5
+                Dim nAudioVolume As Double = 1.5
+                If Double.TryParse(mainSettings.ReadINI("NAudioVolume", "general", "1.5"), nAudioVolume) = False Then
+                    nAudioVolume = 1.5
                     mainSettings.WriteINI("NAudioVolume", "general", "1.5")
                 End If
 
@@ -1014,7 +1011,7 @@ Public Class SomeNativeCalls
                 Else
                     Try
                         nPlayer = New NAudioPlayer(sFile)
-                        nPlayer.setVolume(nAudioVolum)
+                        nPlayer.setVolume(nAudioVolume)
                         bWorking = True
                     Catch
                         Game.Console.Print("Error loading NAudio player")
@@ -1298,19 +1295,18 @@ Public Class SomeNativeCalls
                             ' The timeout jumps straight into the collided branch, so a rocket
                             ' that has flown for more than timeOutValue ms (3000 by default)
                             ' explodes wherever it is.
-                            GoTo explote
+                            GoTo explode
                         End If
                     End If
                     If object_hasCollided(Rocket) Then
-explote:
+explode:
                         ' Within timeWaitAfterShootValue ms of launch (100 by default), a
                         ' collision is not an explosion. The flag is cleared by toggling recording
                         ' and the tick returns False, so touching the launching car right after
                         ' release does not detonate. A timed-out rocket that has not collided
                         ' skips this check.
                         If (object_hasCollided(Rocket) AndAlso timeWaitAfterShootValue > 0) Then
-                            Dim nd As Date = Now
-                            If nd.Subtract(timeWaitAfterShoot).TotalMilliseconds <= timeWaitAfterShootValue Then
+                            If Now.Subtract(timeWaitAfterShoot).TotalMilliseconds <= timeWaitAfterShootValue Then
                                 object_setRecordCollisions(Rocket, False)
                                 object_setRecordCollisions(Rocket, True)
                                 Return False
@@ -1414,8 +1410,7 @@ explote:
                     ' After an explosion the rocket is neither released nor ready, which makes the
                     ' next tick reattach it to carToAttach.
                     If ready = False Then
-                        Dim nd As Date = Now
-                        If nd.Subtract(timeWaitReattach).TotalMilliseconds > 100 Then
+                        If Now.Subtract(timeWaitReattach).TotalMilliseconds > 100 Then
                             attach()
                         End If
                     End If
